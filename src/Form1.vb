@@ -761,7 +761,13 @@ Public Class Form1
                                            MessageBoxButtons.YesNo,
                                            MessageBoxIcon.Question) = DialogResult.Yes Then
                                     Try
-                                        Process.Start(New ProcessStartInfo(outputFile) With {.UseShellExecute = True})
+                                        ' Mono's shell execute does not hand a data file to the
+                                        ' desktop's opener, so on Unix xdg-open is called directly.
+                                        If Environment.OSVersion.Platform = PlatformID.Unix Then
+                                            Process.Start("xdg-open", """" & outputFile & """")
+                                        Else
+                                            Process.Start(New ProcessStartInfo(outputFile) With {.UseShellExecute = True})
+                                        End If
                                     Catch ex As Exception
                                         MessageBox.Show("Cannot open file: " & ex.Message)
                                     End Try
@@ -1254,7 +1260,8 @@ Public Class Form1
             Dim nx As Double = -uy
             Dim ny As Double = ux
 
-            For i As Integer = 0 To curveSegs - 1
+            ' curveSegs + 1 points, so the last meets the first and the caller sees a closed loop.
+            For i As Integer = 0 To curveSegs
                 Dim a As Double = 2.0 * Math.PI * i / curveSegs
                 pts.Add(New P2(
                     cx + Math.Cos(a) * majorX + Math.Sin(a) * nx * ratio,

@@ -1,9 +1,12 @@
 ' Stand-in for the netDxf library, which no registry here serves: the drawing entities, layer and
 ' colour types with only the members Form1 uses. DxfDocument.vb reads and writes them.
 
+''' <summary>
+''' X and Y are properties, since Form1 reads ellipse and spline points by property name.
+''' </summary>
 Public Structure Vector2
-    Public X As Double
-    Public Y As Double
+    Public Property X As Double
+    Public Property Y As Double
 
     Public Sub New(xv As Double, yv As Double)
         X = xv
