@@ -280,11 +280,18 @@ Public Class DxfDocument
         ElseIf TypeOf e Is Spline Then
             Dim sp As Spline = DirectCast(e, Spline)
             w.Pair(100, "AcDbSpline")
+            ' Control points get a clamped uniform knot vector of a degree they can carry.
+            Dim n As Integer = sp.ControlPoints.Count
+            Dim degree As Integer = If(n = 0, 3, Math.Min(3, n - 1))
+            Dim knots As Integer = If(n = 0, 0, n + degree + 1)
             w.Pair(70, 8)
-            w.Pair(71, 3)
-            w.Pair(72, 0)
-            w.Pair(73, sp.ControlPoints.Count)
+            w.Pair(71, degree)
+            w.Pair(72, knots)
+            w.Pair(73, n)
             w.Pair(74, sp.FitPoints.Count)
+            For k As Integer = 0 To knots - 1
+                w.Pair(40, Math.Min(1.0, Math.Max(0.0, (k - degree) / CDbl(n - degree))))
+            Next
             For Each p As Vector2 In sp.ControlPoints
                 w.Point(10, p)
             Next
