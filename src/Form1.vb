@@ -557,10 +557,16 @@ Public Class Form1
             Return
         End If
 
+        ' The run button stays disabled until this run ends, so a second click cannot start another.
+        Dim runButton As Control = DirectCast(sender, Control)
+        runButton.Enabled = False
+
         Try
             Await Task.Run(Sub() ProcessDxf(input))
         Catch ex As Exception
             Log("ERROR: " & ex.Message)
+        Finally
+            runButton.Enabled = True
         End Try
     End Sub
 
@@ -1245,16 +1251,18 @@ Public Class Form1
 
             Dim cx As Double = GetCoord(centerObj, "X")
             Dim cy As Double = GetCoord(centerObj, "Y")
-            Dim majorX As Double = GetCoord(majorObj, "X")
-            Dim majorY As Double = GetCoord(majorObj, "Y")
-            Dim majorLen As Double = Math.Sqrt(majorX * majorX + majorY * majorY)
+            ' MajorAxis and MinorAxis are full axis lengths and Rotation is in degrees, so the
+            ' half-axes are taken and the major direction comes from the rotation.
+            Dim majorLen As Double = Convert.ToDouble(majorObj, CultureInfo.InvariantCulture) * 0.5
+            Dim rotation As Double = Convert.ToDouble(obj.GetType().GetProperty("Rotation")?.GetValue(obj, Nothing), CultureInfo.InvariantCulture) * Math.PI / 180.0
+            Dim majorX As Double = majorLen * Math.Cos(rotation)
+            Dim majorY As Double = majorLen * Math.Sin(rotation)
 
             If majorLen <= 0 Then Return pts
 
             ' The ellipse is always sampled as a full closed loop, and start and end parameters
-            ' are not read. The minor offset is the unit normal multiplied directly by the value
-            ' read from MinorAxis.
-            Dim ratio As Double = Convert.ToDouble(minorObj, CultureInfo.InvariantCulture)
+            ' are not read. The minor offset is the unit normal multiplied by half of MinorAxis.
+            Dim ratio As Double = Convert.ToDouble(minorObj, CultureInfo.InvariantCulture) * 0.5
             Dim ux As Double = majorX / majorLen
             Dim uy As Double = majorY / majorLen
             Dim nx As Double = -uy

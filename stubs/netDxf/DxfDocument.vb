@@ -139,7 +139,9 @@ Public Class DxfDocument
                 Return New Arc() With {.Center = Point(r, 10), .Radius = Number(r, 40), .StartAngle = Number(r, 50), .EndAngle = Number(r, 51)}
             Case "ELLIPSE"
                 Dim major As Vector2 = Point(r, 11)
-                Return New Ellipse() With {.Center = Point(r, 10), .MajorAxis = major, .MinorAxis = Number(r, 40) * Math.Sqrt(major.X * major.X + major.Y * major.Y)}
+                Dim length As Double = 2.0 * Math.Sqrt(major.X * major.X + major.Y * major.Y)
+                Return New Ellipse() With {.Center = Point(r, 10), .MajorAxis = length, .MinorAxis = Number(r, 40) * length,
+                    .Rotation = Math.Atan2(major.Y, major.X) * 180.0 / Math.PI}
             Case "SPLINE"
                 Dim sp As New Spline()
                 sp.ControlPoints.AddRange(Points(r, 10))
@@ -272,8 +274,9 @@ Public Class DxfDocument
             Dim el As Ellipse = DirectCast(e, Ellipse)
             w.Pair(100, "AcDbEllipse")
             w.Point(10, el.Center)
-            w.Point(11, el.MajorAxis)
-            w.Pair(40, el.MinorAxis / Math.Sqrt(el.MajorAxis.X * el.MajorAxis.X + el.MajorAxis.Y * el.MajorAxis.Y))
+            Dim angle As Double = el.Rotation * Math.PI / 180.0
+            w.Point(11, New Vector2(0.5 * el.MajorAxis * Math.Cos(angle), 0.5 * el.MajorAxis * Math.Sin(angle)))
+            w.Pair(40, el.MinorAxis / el.MajorAxis)
             w.Pair(41, 0.0)
             w.Pair(42, 2.0 * Math.PI)
 

@@ -85,11 +85,15 @@ Namespace Entities
     ''' MajorAxis is the end point of the major axis relative to Center; MinorAxis is the length of
     ''' the semi-minor axis.
     ''' </summary>
+    ''' <summary>
+    ''' MajorAxis and MinorAxis are the full axis lengths; Rotation is the major axis angle in degrees.
+    ''' </summary>
     Public Class Ellipse
         Inherits EntityObject
         Public Property Center As Vector2
-        Public Property MajorAxis As Vector2
+        Public Property MajorAxis As Double
         Public Property MinorAxis As Double
+        Public Property Rotation As Double
     End Class
 
     Public Class Spline

@@ -28,14 +28,14 @@ Public Class RuleTests
             Poly("B", False, 3, 1, 4, 1, 4, 2),
             Circ("A", 5, 5, 1),
             Pairs(0, "ARC", 8, "B", 10, 5, 20, 5, 40, 2, 50, 0, 51, 90),
-            Pairs(0, "ELLIPSE", 8, "A", 10, 5, 20, 5, 11, 3, 21, 0, 40, 0.5),
+            Pairs(0, "ELLIPSE", 8, "A", 10, 5, 20, 5, 11, 0, 21, 3, 40, 0.5),
             Pairs(0, "SPLINE", 8, "B", 10, 1, 20, 8, 10, 2, 20, 7, 10, 3, 20, 8, 11, 1, 21, 6, 11, 3, 21, 6))
         Dim expected As New Dictionary(Of String, Double()) From {
             {"chkLines", {1, 1, 1, 2, 2}},
             {"chkPolylines", {2, 3, 1, 4, 2}},
             {"chkCircles", {8, 4, 4, 6, 6}},
             {"chkArcs", {8, 5, 5, 7, 7}},
-            {"chkEllipses", {8, 2, 3.5, 8, 6.5}},
+            {"chkEllipses", {8, 3.5, 2, 6.5, 8}},
             {"chkSplines", {1, 1, 6, 3, 6}}
         }
         Dim f As Form1 = NewForm()
