@@ -82,10 +82,6 @@ Namespace Entities
     End Class
 
     ''' <summary>
-    ''' MajorAxis is the end point of the major axis relative to Center; MinorAxis is the length of
-    ''' the semi-minor axis.
-    ''' </summary>
-    ''' <summary>
     ''' MajorAxis and MinorAxis are the full axis lengths; Rotation is the major axis angle in degrees.
     ''' </summary>
     Public Class Ellipse
