@@ -573,11 +573,10 @@ Public Class Form1
     ''' <summary>
     ''' Runs on a worker thread started by RunClick. Control reads go through GetTextSafe and
     ''' GetCheckSafe, and UI writes go through Log, SetProgress and the Invoke helpers.
-    ''' hatchLayerName is read from the boundary layer box; the output layer is newLayerName.
     ''' </summary>
     Private Sub ProcessDxf(inputFile As String)
-        Dim hatchLayerName As String = GetTextSafe(txtBoundaryLayer, "BOUNDARY")
-        Dim newLayerName As String = GetTextSafe(txtHatchLayer, "HATCHI_SOLID_FILL")
+        Dim boundaryLayer As String = GetTextSafe(txtBoundaryLayer, "BOUNDARY")
+        Dim hatchLayerName As String = GetTextSafe(txtHatchLayer, "HATCHI_SOLID_FILL")
 
         Dim tol As Double = ParseDouble(GetTextSafe(txtTolerance, "0.001"), 0.001)
         Dim minArea As Double = ParseDouble(GetTextSafe(txtMinimumArea, "0.00001"), 0.00001)
@@ -600,13 +599,13 @@ Public Class Form1
 
         ' The output layer must exist before any hatch or polyline is assigned to it through
         ' doc.Layers(name).
-        EnsureLayer(doc, newLayerName)
+        EnsureLayer(doc, hatchLayerName)
 
-        Dim boundaryPolys As List(Of List(Of P2)) = ExtractBoundaryPolygons(doc, hatchLayerName, curveSegs)
+        Dim boundaryPolys As List(Of List(Of P2)) = ExtractBoundaryPolygons(doc, boundaryLayer, curveSegs)
         Log("Boundary polygons found: " & boundaryPolys.Count.ToString())
 
         If boundaryPolys.Count = 0 Then
-            Log("No closed boundary polygon found on layer: " & hatchLayerName)
+            Log("No closed boundary polygon found on layer: " & boundaryLayer)
             Return
         End If
 
@@ -619,7 +618,7 @@ Public Class Form1
 
         ' Boundary segments go in before drawing segments, so when a drawing line duplicates a
         ' boundary edge the cleanup keeps the boundary copy.
-        ExtractDrawingSegments(doc, hatchLayerName, boundaryPolys, rawSegments, curveSegs)
+        ExtractDrawingSegments(doc, boundaryLayer, boundaryPolys, rawSegments, curveSegs)
         Log("Raw segments: " & rawSegments.Count.ToString())
 
         If CancelRequested Then Return
@@ -731,7 +730,7 @@ Public Class Form1
         Dim failCount As Integer = 0
 
         For i As Integer = 0 To hierarchyRoots.Count - 1
-            AddCellHatchesRecursive(doc, hierarchyRoots(i), newLayerName, minArea, hatchCount, failCount)
+            AddCellHatchesRecursive(doc, hierarchyRoots(i), hatchLayerName, minArea, hatchCount, failCount)
 
             ' Progress and cancel are checked every 10 groups, with progress running from 70
             ' toward 95. Example: group 50 of 200 gives 70 + 6 = 76.
