@@ -1170,16 +1170,16 @@ Public Class Form1
             For Each a0 As Arc In New List(Of Arc)(doc.Entities.Arcs)
                 If a0.Layer IsNot Nothing AndAlso Not IsLayer(a0.Layer.Name, boundaryLayer) Then
                     Dim pts As New List(Of P2)
-                    Dim stt As Double = a0.StartAngle * Math.PI / 180.0
-                    ' en becomes the sweep. A non-positive sweep gets a full turn added, so the
-                    ' arc always runs counter-clockwise from start to end. Example: start 350 and
-                    ' end 10 give -340, then 20 degrees; equal angles give a full circle.
-                    Dim en As Double = a0.EndAngle * Math.PI / 180.0 - stt
-                    If en <= 0 Then en += 2.0 * Math.PI
+                    Dim startAngle As Double = a0.StartAngle * Math.PI / 180.0
+                    ' A non-positive sweep gets a full turn added, so the arc always runs
+                    ' counter-clockwise from start to end. Example: start 350 and end 10 give
+                    ' -340, then 20 degrees; equal angles give a full circle.
+                    Dim sweep As Double = a0.EndAngle * Math.PI / 180.0 - startAngle
+                    If sweep <= 0 Then sweep += 2.0 * Math.PI
                     ' curveSegs + 1 points, so both arc ends are included.
                     For i As Integer = 0 To curveSegs
                         Dim t As Double = i / CDbl(curveSegs)
-                        Dim ang As Double = stt + en * t
+                        Dim ang As Double = startAngle + sweep * t
                         pts.Add(New P2(a0.Center.X + a0.Radius * Math.Cos(ang), a0.Center.Y + a0.Radius * Math.Sin(ang)))
                     Next
                     AddPolySegmentsIfInside(pts, False, boundaries, segs)
@@ -1261,7 +1261,7 @@ Public Class Form1
 
             ' The ellipse is always sampled as a full closed loop, and start and end parameters
             ' are not read. The minor offset is the unit normal multiplied by half of MinorAxis.
-            Dim ratio As Double = Convert.ToDouble(minorObj, CultureInfo.InvariantCulture) * 0.5
+            Dim minorLen As Double = Convert.ToDouble(minorObj, CultureInfo.InvariantCulture) * 0.5
             Dim ux As Double = majorX / majorLen
             Dim uy As Double = majorY / majorLen
             Dim nx As Double = -uy
@@ -1271,8 +1271,8 @@ Public Class Form1
             For i As Integer = 0 To curveSegs
                 Dim a As Double = 2.0 * Math.PI * i / curveSegs
                 pts.Add(New P2(
-                    cx + Math.Cos(a) * majorX + Math.Sin(a) * nx * ratio,
-                    cy + Math.Cos(a) * majorY + Math.Sin(a) * ny * ratio
+                    cx + Math.Cos(a) * majorX + Math.Sin(a) * nx * minorLen,
+                    cy + Math.Cos(a) * majorY + Math.Sin(a) * ny * minorLen
                 ))
             Next
         End If
