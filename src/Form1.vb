@@ -1652,16 +1652,16 @@ Public Class Form1
             Dim mid As New P2((s.A.X + s.B.X) / 2, (s.A.Y + s.B.Y) / 2)
             If Not InsideAny(mid, boundaries) Then Continue For
 
-            Dim lies_on_boundary As Boolean = False
+            Dim liesOnBoundary As Boolean = False
             For Each poly As List(Of P2) In boundaries
                 ' A segment with both ends and its midpoint within 4 * tol of a boundary edge
                 ' belongs to the outline, not to a divider.
                 If SegmentMostlyOnPolygonBoundary(s, poly, tol * 4.0) Then
-                    lies_on_boundary = True
+                    liesOnBoundary = True
                     Exit For
                 End If
             Next
-            If lies_on_boundary Then Continue For
+            If liesOnBoundary Then Continue For
 
             Dim nearA As Boolean = HasNearbyBarrierPoint(s.A, s, segs, tol, reach)
             Dim nearB As Boolean = HasNearbyBarrierPoint(s.B, s, segs, tol, reach)
@@ -2858,16 +2858,16 @@ Public Class Form1
 
         If Not split Is Nothing AndAlso split.Count > 0 Then
             For Each s As List(Of P2) In split
-                Dim accept As Boolean = False
+                Dim insideChild As Boolean = False
 
                 For Each ch As List(Of P2) In childLoops
                     If InsidePoly(Centroid(s), ch) Then
-                        accept = True
+                        insideChild = True
                         Exit For
                     End If
                 Next
 
-                If Not accept Then leaves.Add(s)
+                If Not insideChild Then leaves.Add(s)
             Next
         End If
 
