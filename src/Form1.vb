@@ -2155,9 +2155,6 @@ Public Class Form1
         ' half.
         If Math.Abs(aIndex - bIndex) = 1 OrElse Math.Abs(aIndex - bIndex) = seq.Count - 1 Then Return Nothing
 
-        Dim first As P2 = seq(aIndex)
-        Dim second As P2 = seq(bIndex)
-
         Dim part1 As New List(Of P2)
         Dim idx As Integer = aIndex
         Do
@@ -2401,9 +2398,8 @@ Public Class Form1
             ' drops faces outside the cell. Segments lying along the cell's outline are skipped
             ' because the outline is already in localSegs.
             If InsidePoly(probe, cell) AndAlso Not SegmentMostlyOnPolygonBoundary(s, cell, tol * 3.0) Then
-                Dim clipped As Seg2 = s
-                If Dist(clipped.A, clipped.B) > tol * 2.0 Then
-                    localSegs.Add(clipped)
+                If Dist(s.A, s.B) > tol * 2.0 Then
+                    localSegs.Add(s)
                     added += 1
                 End If
             End If
