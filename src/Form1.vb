@@ -13,7 +13,7 @@ Public Class Form1
     ' HATCHI LT
     ' Constraint Cut-Edge Edition
     '
-    ' Main 2026 upgrade:
+    ' Main features:
     ' - Cut-Edge barrier topology for long internal divider cuts
     ' - BOUNDARY polylines are still used as hidden barriers for
     '   graph building, but are never exported as hatch paths
@@ -640,7 +640,7 @@ Public Class Form1
             ' Extra junction helpers make existing dividers see close neighbors as possible splits.
             rawSegments = BridgeDanglingEndpointsToNearbySegments(rawSegments, tol, splitterReach, boundaryPolys, spatialGridSize)
 
-            ' Final 2026 Cut-Edge pass: long internal divider lines are treated
+            ' Final Cut-Edge pass: long internal divider lines are treated
             ' as cut-edges. Endpoints are connected only through nearby barriers,
             ' preventing random small junction boxes in crowded layouts.
             rawSegments = BuildCutEdgeTopology(rawSegments, boundaryPolys, tol, splitterReach, spatialGridSize)
@@ -1614,7 +1614,7 @@ Public Class Form1
     End Function
 
     ' =========================================================
-    ' CUT-EDGE BARRIER TOPOLOGY (2026 main upgrade)
+    ' CUT-EDGE BARRIER TOPOLOGY
     ' =========================================================
 
     Private Function BuildCutEdgeTopology(raw As List(Of Seg2), boundaries As List(Of List(Of P2)), tol As Double, reach As Double, grid As Double) As List(Of Seg2)
@@ -3156,7 +3156,6 @@ Public Class Form1
     End Function
 
     Private Function EstimateSafeGridSize(segs As List(Of Seg2), requestedGrid As Double) As Double
-        ' Safer 2026 calculation:
         ' If the drawing has many long construction lines, crossing lines
         ' and scattered dividers, too small a spatial grid can explode
         ' into hundreds of thousands of internal bucket cells.
