@@ -47,7 +47,7 @@ Partial Class Form1
     Private chkOnlyInsideBoundary As System.Windows.Forms.CheckBox
     Private chkKeepBoundaryPolylines As System.Windows.Forms.CheckBox
     Private chkSmartIsland As System.Windows.Forms.CheckBox
-    Private chkSecondLayerCoverage As System.Windows.Forms.CheckBox
+    Private chkSecondPassRescan As System.Windows.Forms.CheckBox
     Private chkAggressiveGapClose As System.Windows.Forms.CheckBox
     Private chkReinforceJunctions As System.Windows.Forms.CheckBox
     Private chkOpenAfterExport As System.Windows.Forms.CheckBox

@@ -331,7 +331,7 @@ Public Class Form1
 
         chkKeepBoundaryPolylines = AddCheck(g, "Keep safe hatch boundary polylines", 28, True)
         chkSmartIsland = AddCheck(g, "Smart unit analysis / split by divider lines", 56, True)
-        chkSecondLayerCoverage = AddCheck(g, "Second-pass rescan: fill remaining empty cells", 84, True)
+        chkSecondPassRescan = AddCheck(g, "Second-pass rescan: fill remaining empty cells", 84, True)
         chkOpenAfterExport = AddCheck(g, "Offer to open exported DXF", 112, True)
 
         pnlColor = New Panel() With {
@@ -518,7 +518,7 @@ Public Class Form1
 
         chkKeepBoundaryPolylines.Checked = True
         chkSmartIsland.Checked = True
-        If chkSecondLayerCoverage IsNot Nothing Then chkSecondLayerCoverage.Checked = True
+        If chkSecondPassRescan IsNot Nothing Then chkSecondPassRescan.Checked = True
         chkOpenAfterExport.Checked = True
 
         HatchColor = Color.FromArgb(199, 199, 199)
@@ -711,7 +711,7 @@ Public Class Form1
         cells = LocalRePolygonizer(cells, splitSegments, boundaryPolys, tol, minArea)
         Log("Cells after local re-polygonizer: " & cells.Count.ToString())
 
-        If GetCheckSafe(chkSecondLayerCoverage, True) Then
+        If GetCheckSafe(chkSecondPassRescan, True) Then
             cells = AddSecondPassRescanCells(cells, splitSegments, boundaryPolys, minArea, tol)
             Log("Final hatch cells after second-pass rescan: " & cells.Count.ToString())
         Else
