@@ -1178,7 +1178,7 @@ Public Class Form1
                     If sweep <= 0 Then sweep += 2.0 * Math.PI
                     ' curveSegs + 1 points, so both arc ends are included.
                     For i As Integer = 0 To curveSegs
-                        Dim t As Double = i / CDbl(curveSegs)
+                        Dim t As Double = i / curveSegs
                         Dim ang As Double = startAngle + sweep * t
                         pts.Add(New P2(a0.Center.X + a0.Radius * Math.Cos(ang), a0.Center.Y + a0.Radius * Math.Sin(ang)))
                     Next
@@ -1849,7 +1849,7 @@ Public Class Form1
             Dim sampleCount As Integer = CInt(Math.Min(2500.0, Math.Max(10.0, Math.Ceiling(Math.Sqrt(((s.B.X - s.A.X) * (s.B.X - s.A.X)) + ((s.B.Y - s.A.Y) * (s.B.Y - s.A.Y))) / Math.Max(grid, 0.000001)))))
 
             For i As Integer = 0 To sampleCount
-                Dim t As Double = i / CDbl(sampleCount)
+                Dim t As Double = i / sampleCount
                 Dim sx As Double = s.A.X + (s.B.X - s.A.X) * t
                 Dim sy As Double = s.A.Y + (s.B.Y - s.A.Y) * t
                 Dim cx As Integer = CInt(Math.Floor(sx / grid))
